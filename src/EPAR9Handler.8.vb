@@ -160,6 +160,18 @@ Partial Public Class EPAR9Handler
 
     End Function
 
+    ''' <summary>
+    ''' The alternate key of a dt_test row: the fields GetTestID matches a test on.
+    ''' </summary>
+    Private Structure TestAlternateKey
+        Public sample_id As Integer
+        Public analytic_method As String
+        Public analysis_date As Date
+        Public fraction As String
+        Public test_type As String
+        Public column_number As String
+    End Structure
+
     ' function to get the test id
     Public Function GetTestID(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Integer
         Static _rowCounter As Integer
