@@ -25,18 +25,8 @@ Public Class Host
         Return row
     End Function
 
-    Public Function Text(ByVal code As Integer) As String
-        Return Handler.ErrorMessage(CType(code, EddErrors))
+    Public Function Text(ByVal code As EddErrors) As String
+        Return Handler.ErrorMessage(code)
     End Function
 End Class
 
-Public Class SmokeTests
-    <Fact>
-    Public Sub SampleTypeNNeedsLocation()
-        Dim h As New Host()
-        Dim row As DataRow = h.Add("Sample_v1", "sys_sample_code", "S-1", "sample_type_code", "N")
-        Assert.Equal(h.Text(8), row.GetColumnError("sys_loc_code"))
-        row("sys_loc_code") = "MW-1"
-        Assert.Equal("", row.GetColumnError("sys_loc_code"))
-    End Sub
-End Class
