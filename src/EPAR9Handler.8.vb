@@ -312,7 +312,7 @@ Partial Public Class EPAR9Handler
     Public Function HandleSubcontractorLongNames(ByVal eddRow As DataRow)
 
         Dim targetColumn As String = ""
-        Select Case eddRow.Table.TableName.ToUpper()
+        Select Case eddRow.Table.TableName
             Case Location.TableName
                 targetColumn = "subcontractor_name_code"
             Case TestResultQC.TableName
