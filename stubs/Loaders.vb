@@ -34,7 +34,7 @@ Namespace EarthSoft.EDP.IO
             For Each values As Object() In rows
                 Dim row As DataRow = table.NewRow()
                 For i As Integer = 0 To Math.Min(values.Length, columns.Length) - 1
-                    If columns(i) IsNot Nothing AndAlso (values(i) & "").Trim() <> "" Then row(columns(i)) = values(i)
+                    If columns(i) IsNot Nothing AndAlso Convert.ToString(values(i)).Trim() <> "" Then row(columns(i)) = values(i)
                 Next
                 table.Rows.Add(row)
                 loaded = True
@@ -54,9 +54,7 @@ Namespace EarthSoft.EDP.IO
                         While sheet.Columns.Count < reader.FieldCount
                             sheet.Columns.Add("F" & (sheet.Columns.Count + 1), GetType(Object))
                         End While
-                        Dim values(reader.FieldCount - 1) As Object
-                        reader.GetValues(values)
-                        sheet.Rows.Add(values)
+                        sheet.Rows.Add(Enumerable.Range(0, reader.FieldCount).Select(Function(i) reader.GetValue(i)).ToArray())
                     End While
                 Loop While reader.NextResult()
             End Using
@@ -68,7 +66,7 @@ Namespace EarthSoft.EDP.IO
             Dim loaded As Boolean = False
             For Each sheet As DataTable In ImportWorkbook(fileName).Tables
                 If Efd.Tables.Contains(sheet.TableName) AndAlso sheet.Rows.Count > 0 Then
-                    Dim header() As String = sheet.Rows(0).ItemArray.Select(Function(v) v & "").ToArray()
+                    Dim header() As String = sheet.Rows(0).ItemArray.Select(Function(v) Convert.ToString(v)).ToArray()
                     loaded = TextFile.Fill(Efd.Tables(sheet.TableName), header, sheet.Rows.Cast(Of DataRow)().Skip(1).Select(Function(r) r.ItemArray)) Or loaded
                 End If
             Next
