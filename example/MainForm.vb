@@ -78,6 +78,7 @@ Public Class MainForm
             handler.SetupOpenFileDialog(dialog, "EPAR9")
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
             efd.EddFilename = dialog.FileName
+            grid.DataSource = Nothing
             If Not handler.Open(dialog.FileName, efd, Table.TableName) Then MessageBox.Show(Me, "Could not open " & dialog.FileName)
         End Using
         ShowTable(sender, e)

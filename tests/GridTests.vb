@@ -25,12 +25,13 @@ Public Class GridTests
         Assert.Equal(code15, other.GetColumnError("sys_loc_code"))
     End Sub
 
-    ''' <summary>Presses the cell button; xdotool answers the dialog by typing a path, or Escape.</summary>
+    ''' <summary>Presses the cell button; once the dialog shows, xdotool types a path and presses Return, or Escape.</summary>
     Private Sub ClickFileButton(ByVal row As DataRow, ByVal answer As String)
-        Dim keys As String = If(answer Is Nothing, "xdotool key Escape", "xdotool type --delay 20 '" & answer & "' && xdotool key Return")
-        Using xdotool As Process = Process.Start("bash", "-c ""timeout 30 xdotool search --sync --name 'Select File' && sleep 1 && " & keys & """")
+        Dim keys As String = If(answer Is Nothing, "", "xdotool type --delay 20 '" & answer & "'; ") &
+            "for i in $(seq 30); do xdotool key " & If(answer Is Nothing, "Escape", "Return") & "; sleep 1; done"
+        Using xdotool As Process = Process.Start("bash", "-c ""for i in $(seq 60); do xdotool search --onlyvisible --name 'Select File' && break; sleep 0.5; done; sleep 2; " & keys & """")
             h.Handler.Grid_ClickCellButton(Nothing, Cell(row, "file_name"), New GridHost())
-            xdotool.WaitForExit()
+            xdotool.Kill()
         End Using
     End Sub
 
