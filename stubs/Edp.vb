@@ -1,6 +1,5 @@
 ' Stand-in for the host program's library EarthSoft.EDP: not the host's code. It holds only the
 ' members that the handler calls, written from what its callers show (see README.md).
-Imports System.IO
 Imports EarthSoft.Common.Data
 
 Namespace EarthSoft.EDP
