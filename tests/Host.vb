@@ -1,5 +1,4 @@
 Imports EarthSoft.EDP
-Imports Xunit
 
 ''' <summary>Joins the handler as the host does: format definition, package, handler, AddDataHandlers.</summary>
 Public Class Host
