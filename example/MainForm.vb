@@ -45,7 +45,10 @@ Public Class MainForm
         End Get
     End Property
 
+    ''' <summary>Binds the grid to the chosen table. Pending new rows are cancelled on both tables: one left pending
+    ''' keeps Mono's grid from showing a new row on any table, and Mono's grid starts one while it unbinds.</summary>
     Private Sub ShowTable(ByVal sender As Object, ByVal e As EventArgs)
+        If grid.DataSource IsNot Nothing Then grid.BindingContext(grid.DataSource).CancelCurrentEdit()
         grid.DataSource = Nothing
         grid.Columns.Clear()
         For Each column As DataColumn In Table.Columns
@@ -55,6 +58,7 @@ Public Class MainForm
             gridColumn.DataPropertyName = column.ColumnName
             grid.Columns.Add(gridColumn)
         Next
+        grid.BindingContext(Table).CancelCurrentEdit()
         grid.DataSource = Table
         ShowErrors()
     End Sub
@@ -78,6 +82,7 @@ Public Class MainForm
             handler.SetupOpenFileDialog(dialog, "EPAR9")
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
             efd.EddFilename = dialog.FileName
+            grid.BindingContext(grid.DataSource).CancelCurrentEdit()
             grid.DataSource = Nothing
             If Not handler.Open(dialog.FileName, efd, Table.TableName) Then MessageBox.Show(Me, "Could not open " & dialog.FileName)
         End Using
