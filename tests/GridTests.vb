@@ -3,6 +3,7 @@ Imports EarthSoft.EDP
 Imports Xunit
 
 ''' <summary>The handler's grid entry points, through the grid stand-ins over bound rows.</summary>
+<Collection("File dialogs: Mono fills a shared table while it builds one, so one at a time")>
 Public Class GridTests
     Private ReadOnly h As New Host()
 
