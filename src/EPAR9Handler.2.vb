@@ -541,15 +541,15 @@ Partial Public Class EPAR9Handler
     ''' -----------------------------------------------------------------------------
     '''
     Private Sub ERR08_09_10(ByVal e As DataColumnChangeEventArgs, ByVal date_field As String, ByVal relation As EddRelation)
-        ' With an empty Sample table no date is compared, so no BeforeSampleDate error is added or
-        ' removed.
-        If Sample.Rows.Count > 0 Then
+        ' With an empty parent sample table no date is compared, so no BeforeSampleDate error is
+        ' added or removed.
+        If relation.ParentTable.Rows.Count > 0 Then
             Dim datarow As DataRow = e.Row
             Try
                 ' The cached parent row is reused only while it is still attached, not deleted,
-                ' and has the same sys_sample_code as this row. Otherwise it is fetched again
-                ' through the relation, so a run of rows for one sample needs one lookup.
-                If Not (Me.sampleRow IsNot Nothing AndAlso Me.sampleRow.RowState <> DataRowState.Detached AndAlso sampleRow.RowState <> System.Data.DataRowState.Deleted) OrElse Not Me.sampleRow.Item("sys_sample_code").ToString.Equals(datarow.Item("sys_sample_code")) Then
+                ' and has the same sys_sample_code as this row, in the relation's parent table. Otherwise
+                ' it is fetched again through the relation, so a run of rows for one sample needs one lookup.
+                If Not (Me.sampleRow IsNot Nothing AndAlso Me.sampleRow.RowState <> DataRowState.Detached AndAlso sampleRow.RowState <> System.Data.DataRowState.Deleted) OrElse Not Me.sampleRow.Item("sys_sample_code").ToString.Equals(datarow.Item("sys_sample_code")) OrElse Me.sampleRow.Table IsNot relation.ParentTable Then
                     Me.sampleRow = relation.GetParentRow(e.Row)
 
                     ' With no parent sample row the check stops, and this column keeps whatever

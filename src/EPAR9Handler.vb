@@ -30,6 +30,7 @@ Partial Public Class EPAR9Handler
     ' Frequently used Relations
     Dim Smp_Trs As EddRelation
     Dim Smp_TrsQc As EddRelation
+    Dim VISmp_TrsQc As EddRelation
 
 
     'In addition to the standard checks, if CustomHandlers choose to implement a result checker, they have 
@@ -199,6 +200,7 @@ Partial Public Class EPAR9Handler
         'CODE 12 will display the message as "not applicable in your state"
 
         Smp_TrsQc = CType(TestResultQC, EddTable).ParentRelations("FK_TestResultQC_Sample.required")
+        VISmp_TrsQc = CType(VITestResultQC, EddTable).ParentRelations("FK_VI_TestResultsQC_VI_Samples.required")
     End Sub
 
 
@@ -361,8 +363,8 @@ Partial Public Class EPAR9Handler
         End Select
     End Sub
     ''' <summary>
-    ''' This handler repeats the CheckTestResultQC cases one for one. A change to the checks in
-    ''' either handler usually needs the same change in the other.
+    ''' This handler repeats the CheckTestResultQC cases one for one, but checks the dates against
+    ''' VI_Samples_v1. A change to the checks in either handler usually needs the same change in the other.
     ''' </summary>
     Private Sub CheckVITestResultQC(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
         Dim ColumnName As String = e.Column.ColumnName.ToLower()
@@ -372,14 +374,14 @@ Partial Public Class EPAR9Handler
             Case "critical_value"
                 ERR03(e)
             Case "analysis_date"
-                ERR08_09_10(e, e.Column.ColumnName, Smp_TrsQc)
+                ERR08_09_10(e, e.Column.ColumnName, VISmp_TrsQc)
 
             Case "minimum_detectable_conc"
                 ERR03(e)
             Case "prep_date" 'added 20171219
-                ERR08_09_10(e, e.Column.ColumnName, Smp_TrsQc)
+                ERR08_09_10(e, e.Column.ColumnName, VISmp_TrsQc)
             Case "leachate_date" 'added 20180112
-                ERR08_09_10(e, e.Column.ColumnName, Smp_TrsQc)
+                ERR08_09_10(e, e.Column.ColumnName, VISmp_TrsQc)
             Case "result_value"
                 ERR22(e)
             Case "detect_flag"

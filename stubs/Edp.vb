@@ -163,7 +163,8 @@ Namespace EarthSoft.EDP
     ''' <summary>Ties rows by value, matching columns by name; never through DataSet.Relations.</summary>
     Public Class EddRelation
         Public ReadOnly Property RelationName As String
-        Private ReadOnly parentTable, childTable As DataTable
+        Public ReadOnly Property ParentTable As DataTable
+        Private ReadOnly childTable As DataTable
         Private ReadOnly parentNames, childNames As String()
 
         Public Sub New(ByVal relation As DataRelation, ByVal parentColumns() As DataColumn, ByVal childColumns() As DataColumn)
@@ -175,7 +176,7 @@ Namespace EarthSoft.EDP
         End Sub
 
         Public Function GetParentRow(ByVal row As DataRow) As DataRow
-            Return Matching(parentTable, parentNames, row, childNames).FirstOrDefault()
+            Return Matching(ParentTable, parentNames, row, childNames).FirstOrDefault()
         End Function
 
         Public Function GetChildRows(ByVal row As DataRow) As DataRow()

@@ -30,12 +30,17 @@ Public Class CheckTests
 
     <Fact>
     Public Sub ResultDateBeforeSampleDateIsFlaggedNotTheSameDay()
+        h.Add("VI_Samples_v1", "sys_sample_code", "S-1", "sample_date", "2020-01-03")
+        Dim viResult As DataRow = h.Add("VI_TestResultsQC_v1", "sys_sample_code", "S-1", "prep_date", "2020-01-02")
+        Assert.Equal(h.Text(EddErrors.BeforeSampleDate), viResult.GetColumnError("prep_date"))
         h.Add("Sample_v1", "sys_sample_code", "S-1", "sample_date", "2020-01-05")
         Dim result As DataRow = h.Add("TestResultQC_v1", "sys_sample_code", "S-1", "analysis_date", "2020-01-04", "prep_date", "2020-01-05")
         Assert.Equal(h.Text(EddErrors.BeforeSampleDate), result.GetColumnError("analysis_date"))
         Assert.Equal("", result.GetColumnError("prep_date"))
         result("analysis_date") = "2020-01-05"
         Assert.Equal("", result.GetColumnError("analysis_date"))
+        viResult("analysis_date") = "2020-01-04"
+        Assert.Equal("", viResult.GetColumnError("analysis_date"))
         Dim chemistry As DataRow = h.Add("BasicChemistry_v1", "sample_date", "2020-01-05", "analysis_date", "2020-01-04")
         Assert.Equal(h.Text(EddErrors.DateTimeBeforeSample), chemistry.GetColumnError("analysis_date"))
     End Sub
