@@ -413,11 +413,11 @@ Partial Public Class EPAR9Handler
             If e.Row.RowState = DataRowState.Deleted OrElse e.Row.RowState = DataRowState.Detached Then
                 'Table being deleted from?
                 hasData = True
-                ' The flag is recomputed from the rows still in the table. Relations are torn down
-                ' only when no non-empty, non-comment row is left.
+                ' The flag is recomputed from the rows still in the table; deleted rows that stay in
+                ' it are skipped. Relations are torn down only when no non-empty, non-comment row is left.
                 DRP_HasDataRow = False
                 For Each dr As DataRow In e.Row.Table.Rows
-                    If Not IsEmptyRow(dr) AndAlso Not IsCommentRow(dr) Then
+                    If dr.RowState <> DataRowState.Deleted AndAlso Not IsEmptyRow(dr) AndAlso Not IsCommentRow(dr) Then
                         hasData = False
                         DRP_HasDataRow = True
                         Exit For

@@ -56,8 +56,8 @@ Partial Class EPAR9Handler
         End Try
         _IsLoading = False
         ' Runs after _IsLoading is cleared, whatever success is. It replays a parent_sample_code
-        ' change for every BasicChemistry row, with the current value as the proposed value.
-        For Each Row In BasicChemistry.Rows
+        ' change for every BasicChemistry row not deleted, with the current value as the proposed value.
+        For Each Row In BasicChemistry.Select()
             ERR24(New DataColumnChangeEventArgs(Row, BasicChemistry.Columns.Item("parent_sample_code"), Row.item("parent_sample_code")))
         Next
         Return success

@@ -187,5 +187,9 @@ Public Class CheckTests
         provider.Delete()
         Assert.Same(lookup, column.Lookup)
         Assert.Null(CType(h.T("Sample_v1"), EddTable).ParentRelations("FK_data_provider_Sample_v1"))
+        Dim loaded As DataRow = h.Add("DataProvider_v1", "data_provider_code", "ACME")
+        loaded.AcceptChanges()
+        loaded.Delete()
+        Assert.Same(lookup, column.Lookup)
     End Sub
 End Class
