@@ -372,9 +372,10 @@ Partial Class EPAR9Handler
     End Sub
 
     Function GetSupersetTable(ByVal xlsFilename As String) As DataTable
+        Dim objcon As OleDbConnection = Nothing
         Try
             Dim dt As New DataTable
-            Dim objcon As New OleDbConnection
+            objcon = New OleDbConnection
             Dim objDataAdapter As New OleDbDataAdapter
             Dim strColumns As New StringBuilder
 
@@ -420,6 +421,7 @@ Partial Class EPAR9Handler
 
             Return dt
         Catch ex As Exception
+            objcon?.Dispose()
             Message.Show(ex)
         End Try
 
