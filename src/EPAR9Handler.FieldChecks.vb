@@ -1,7 +1,6 @@
 Imports EarthSoft.EDP
 Imports EarthSoft.Common.Controls
 Imports System.Xml.Serialization
-Imports FORMAT = EarthSoft.EDP.EddErrors
 
 Partial Public Class EPAR9Handler
     Inherits EddCustomHandler
@@ -33,9 +32,9 @@ Partial Public Class EPAR9Handler
             ' If either value cannot be converted to Date, the exception is swallowed and any
             ' existing DateTimeBeforeSample flag stays as it was.
             If dr.Item("sample_date") IsNot DBNull.Value AndAlso dr.Item("analysis_date") IsNot DBNull.Value AndAlso CType(dr.Item("analysis_date"), Date) < CType(dr.Item("sample_date"), Date) Then
-                AddError(e.Row, dr.Table.Columns("analysis_date"), FORMAT.DateTimeBeforeSample)
+                AddError(e.Row, dr.Table.Columns("analysis_date"), EddErrors.DateTimeBeforeSample)
             Else
-                RemoveError(e.Row, dr.Table.Columns("analysis_date"), FORMAT.DateTimeBeforeSample)
+                RemoveError(e.Row, dr.Table.Columns("analysis_date"), EddErrors.DateTimeBeforeSample)
             End If
         Catch ex As Exception
         End Try
@@ -59,7 +58,7 @@ Partial Public Class EPAR9Handler
             ' is checked again and the database is queried again on every edit, and a code added
             ' later can still clear the error.
             If DbSubfacilities.ContainsKey(key) AndAlso DbSubfacilities.Item(key) Then
-                RemoveError(e.Row, e.Row.Table.Columns("site_code"), FORMAT.SubfacilityCheck)
+                RemoveError(e.Row, e.Row.Table.Columns("site_code"), EddErrors.SubfacilityCheck)
                 Exit Sub
             End If
             If Site.Rows.Count > 0 Then
@@ -68,7 +67,7 @@ Partial Public Class EPAR9Handler
                 Dim sdr() As DataRow = Site.Select(String.Format("site_code='{0}'", key.Replace("'", "''")))
                 For Each r As DataRow In sdr
                     If Not IsCommentRow(r) Then
-                        RemoveError(e.Row, e.Row.Table.Columns("site_code"), FORMAT.SubfacilityCheck)
+                        RemoveError(e.Row, e.Row.Table.Columns("site_code"), EddErrors.SubfacilityCheck)
                         Exit Sub
                     End If
                 Next
@@ -77,17 +76,17 @@ Partial Public Class EPAR9Handler
             Dim ds As New DataSet
             _eddFormatDefinition.package.Connection.Fill(ds, "dt_subfacility", New EarthSoft.Common.Data.SafeSqlString(String.Format("select subfacility_code from dt_subfacility where facility_id={0} and subfacility_code='{1}'", _eddFormatDefinition.package.Connection.FacilityId, key.Replace("'", "''"))))
             If ds.Tables("dt_subfacility").Rows.Count > 0 Then
-                RemoveError(e.Row, e.Row.Table.Columns("site_code"), FORMAT.SubfacilityCheck)
+                RemoveError(e.Row, e.Row.Table.Columns("site_code"), EddErrors.SubfacilityCheck)
                 ' The cache key is the upper-cased code, so "ab1" and "AB1" share one entry. A
                 ' match found only in the Site table is never cached.
                 DbSubfacilities.Item(key) = True
             Else
-                AddError(e.Row, e.Row.Table.Columns("site_code"), FORMAT.SubfacilityCheck)
+                AddError(e.Row, e.Row.Table.Columns("site_code"), EddErrors.SubfacilityCheck)
                 DbSubfacilities.Item(key) = False
             End If
         Else
             ' comment and/or null row 
-            RemoveError(e.Row, e.Row.Table.Columns("site_code"), FORMAT.SubfacilityCheck)
+            RemoveError(e.Row, e.Row.Table.Columns("site_code"), EddErrors.SubfacilityCheck)
         End If
     End Sub
 
@@ -100,9 +99,9 @@ Partial Public Class EPAR9Handler
         Dim dr As DataRow = e.Row
         ' Either a casing elevation or a well depth needs depth_unit.
         If dr.IsNull("depth_unit") AndAlso (Not dr.IsNull("top_casing_elev") OrElse Not dr.IsNull("depth_of_well")) Then
-            AddError(e.Row, e.Row.Table.Columns("depth_unit"), FORMAT.UnitCheck)
+            AddError(e.Row, e.Row.Table.Columns("depth_unit"), EddErrors.UnitCheck)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("depth_unit"), FORMAT.UnitCheck)
+            RemoveError(e.Row, e.Row.Table.Columns("depth_unit"), EddErrors.UnitCheck)
         End If
     End Sub
 
@@ -115,9 +114,9 @@ Partial Public Class EPAR9Handler
         Dim dr As DataRow = e.Row
         ' The type is compared upper-cased, so N and n both need sys_loc_code.
         If (Not dr.Item("sample_type_code") Is DBNull.Value AndAlso EarthSoft.Common.Utilities.String.ToUpper(dr.Item("sample_type_code")) = "N") AndAlso dr.Item("sys_loc_code") Is DBNull.Value Then
-            AddError(e.Row, e.Row.Table.Columns("sys_loc_code"), FORMAT.SysLocRequired)
+            AddError(e.Row, e.Row.Table.Columns("sys_loc_code"), EddErrors.SysLocRequired)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), FORMAT.SysLocRequired)
+            RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), EddErrors.SysLocRequired)
         End If
     End Sub
 
@@ -136,13 +135,13 @@ Partial Public Class EPAR9Handler
         ' With no TestResultQC rows there is nothing to link to, so samples are not flagged. Rows
         ' with a null first column, or comment rows, are never flagged either.
         If TestResultQC.Rows.Count = 0 Then
-            RemoveError(e.Row, FORMAT.SampleNoChild)
+            RemoveError(e.Row, EddErrors.SampleNoChild)
         ElseIf e.Row.IsNull(0) OrElse IsCommentRow(e.Row) Then
-            RemoveError(e.Row, FORMAT.SampleNoChild)
+            RemoveError(e.Row, EddErrors.SampleNoChild)
         ElseIf Smp_TrsQc.GetChildRows(e.Row).Length > 0 Then
-            RemoveError(e.Row, FORMAT.SampleNoChild)
+            RemoveError(e.Row, EddErrors.SampleNoChild)
         Else
-            AddError(e.Row, FORMAT.SampleNoChild)
+            AddError(e.Row, EddErrors.SampleNoChild)
         End If
     End Sub
 
@@ -158,12 +157,12 @@ Partial Public Class EPAR9Handler
             ' never flagged.
             Dim stdr As DataRow = CType(_eddFormatDefinition.package, DataSet).Tables("rt_sample_type").Rows.Find(dr.Item("sample_type_code"))
             If Not stdr Is Nothing AndAlso stdr.Item("needs_parent_sample").ToString.ToUpper = "Y" Then
-                AddError(e.Row, e.Row.Table.Columns("parent_sample_code"), FORMAT.SampleParentRelation)
+                AddError(e.Row, e.Row.Table.Columns("parent_sample_code"), EddErrors.SampleParentRelation)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), FORMAT.SampleParentRelation)
+                RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), EddErrors.SampleParentRelation)
             End If
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), FORMAT.SampleParentRelation)
+            RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), EddErrors.SampleParentRelation)
         End If
     End Sub
 
@@ -177,9 +176,9 @@ Partial Public Class EPAR9Handler
 
         ' detect_flag = Y and result_value is null and result_type_code is TRG or TIC
         If Not dr.IsNull("detect_flag") AndAlso EarthSoft.Common.Utilities.String.ToUpper(dr.Item("detect_flag")) = "Y" AndAlso dr.IsNull("result_value") AndAlso Not dr.IsNull("result_type_code") AndAlso (EarthSoft.Common.Utilities.String.ToUpper(dr.Item("result_type_code")) = "TRG" Or EarthSoft.Common.Utilities.String.ToUpper(dr.Item("result_type_code")) = "TIC") Then
-            AddError(e.Row, e.Row.Table.Columns("detect_flag"), FORMAT.ResultValueRequired)
+            AddError(e.Row, e.Row.Table.Columns("detect_flag"), EddErrors.ResultValueRequired)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("detect_flag"), FORMAT.ResultValueRequired)
+            RemoveError(e.Row, e.Row.Table.Columns("detect_flag"), EddErrors.ResultValueRequired)
         End If
     End Sub
 
@@ -197,9 +196,9 @@ Partial Public Class EPAR9Handler
         End If
         If Not dr.IsNull("detect_flag") AndAlso EarthSoft.Common.Utilities.String.ToUpper(dr.Item("detect_flag")) = "N" AndAlso _
           (resultType = "TRG" OrElse resultType = "TIC" OrElse resultType = "SC") AndAlso dr.IsNull("reporting_detection_limit") Then
-            AddError(e.Row, e.Row.Table.Columns("detect_flag"), FORMAT.RepDetLimitRequired)
+            AddError(e.Row, e.Row.Table.Columns("detect_flag"), EddErrors.RepDetLimitRequired)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("detect_flag"), FORMAT.RepDetLimitRequired)
+            RemoveError(e.Row, e.Row.Table.Columns("detect_flag"), EddErrors.RepDetLimitRequired)
         End If
     End Sub
 
@@ -219,9 +218,9 @@ Partial Public Class EPAR9Handler
             ' The parent code must match the sys_sample_code of some BasicChemistry row. A comment
             ' row counts as a match.
             If Not e.Row.IsNull("parent_sample_code") AndAlso Not IsCommentRow(e.Row) AndAlso Not BasicChemistry.Select("sys_sample_code='" & e.Row.Item("parent_sample_code").ToString.Replace("'", "''") & "'").Length > 0 Then
-                AddError(e.Row, e.Row.Table.Columns("parent_sample_code"), FORMAT.ParentSampleRelationship)
+                AddError(e.Row, e.Row.Table.Columns("parent_sample_code"), EddErrors.ParentSampleRelationship)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), FORMAT.ParentSampleRelationship)
+                RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), EddErrors.ParentSampleRelationship)
             End If
         End If
     End Sub
@@ -236,36 +235,36 @@ Partial Public Class EPAR9Handler
         ' clears all five errors.
         If e.Row.Item("analysis_location") Is DBNull.Value OrElse Not e.Row.Item("analysis_location").ToString.ToUpper.Equals("FI") Then
             If e.Row.IsNull("lab_name_code") Then
-                AddError(e.Row, e.Row.Table.Columns("lab_name_code"), FORMAT.LabQC)
+                AddError(e.Row, e.Row.Table.Columns("lab_name_code"), EddErrors.LabQC)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("lab_name_code"), FORMAT.LabQC)
+                RemoveError(e.Row, e.Row.Table.Columns("lab_name_code"), EddErrors.LabQC)
             End If
             If e.Row.IsNull("qc_level") Then
-                AddError(e.Row, e.Row.Table.Columns("qc_level"), FORMAT.LabQC)
+                AddError(e.Row, e.Row.Table.Columns("qc_level"), EddErrors.LabQC)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("qc_level"), FORMAT.LabQC)
+                RemoveError(e.Row, e.Row.Table.Columns("qc_level"), EddErrors.LabQC)
             End If
             If e.Row.IsNull("lab_sample_id") Then
-                AddError(e.Row, e.Row.Table.Columns("lab_sample_id"), FORMAT.LabQC)
+                AddError(e.Row, e.Row.Table.Columns("lab_sample_id"), EddErrors.LabQC)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("lab_sample_id"), FORMAT.LabQC)
+                RemoveError(e.Row, e.Row.Table.Columns("lab_sample_id"), EddErrors.LabQC)
             End If
             If e.Row.IsNull("lab_matrix_code") Then
-                AddError(e.Row, e.Row.Table.Columns("lab_matrix_code"), FORMAT.LabQC)
+                AddError(e.Row, e.Row.Table.Columns("lab_matrix_code"), EddErrors.LabQC)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("lab_matrix_code"), FORMAT.LabQC)
+                RemoveError(e.Row, e.Row.Table.Columns("lab_matrix_code"), EddErrors.LabQC)
             End If
             If e.Row.IsNull("dilution_factor") Then
-                AddError(e.Row, e.Row.Table.Columns("dilution_factor"), FORMAT.LabQC)
+                AddError(e.Row, e.Row.Table.Columns("dilution_factor"), EddErrors.LabQC)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), FORMAT.LabQC)
+                RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), EddErrors.LabQC)
             End If
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("lab_name_code"), FORMAT.LabQC)
-            RemoveError(e.Row, e.Row.Table.Columns("qc_level"), FORMAT.LabQC)
-            RemoveError(e.Row, e.Row.Table.Columns("lab_sample_id"), FORMAT.LabQC)
-            RemoveError(e.Row, e.Row.Table.Columns("lab_matrix_code"), FORMAT.LabQC)
-            RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), FORMAT.LabQC)
+            RemoveError(e.Row, e.Row.Table.Columns("lab_name_code"), EddErrors.LabQC)
+            RemoveError(e.Row, e.Row.Table.Columns("qc_level"), EddErrors.LabQC)
+            RemoveError(e.Row, e.Row.Table.Columns("lab_sample_id"), EddErrors.LabQC)
+            RemoveError(e.Row, e.Row.Table.Columns("lab_matrix_code"), EddErrors.LabQC)
+            RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), EddErrors.LabQC)
         End If
     End Sub
 
@@ -283,9 +282,9 @@ Partial Public Class EPAR9Handler
             dr.Item("datum_collection_method_code") IsNot DBNull.Value OrElse _
             dr.Item("datum_desc") IsNot DBNull.Value) AndAlso _
              dr.Item("datum_start_date") Is DBNull.Value Then
-            AddError(dr, dr.Table.Columns("datum_start_date"), FORMAT.InvalidFieldValue)
+            AddError(dr, dr.Table.Columns("datum_start_date"), EddErrors.InvalidFieldValue)
         Else
-            RemoveError(dr, dr.Table.Columns("datum_start_date"), FORMAT.InvalidFieldValue)
+            RemoveError(dr, dr.Table.Columns("datum_start_date"), EddErrors.InvalidFieldValue)
         End If
     End Sub
 
@@ -298,9 +297,9 @@ Partial Public Class EPAR9Handler
         Dim dr As DataRow = e.Row
         ' A bottom-of-screen depth needs a top-of-screen depth. A top on its own is accepted.
         If dr.Item("depth_to_bottom_of_screen") IsNot DBNull.Value AndAlso dr.Item("depth_to_top_of_screen") Is DBNull.Value Then
-            AddError(dr, dr.Table.Columns("depth_to_top_of_screen"), FORMAT.InvalidFieldValue)
+            AddError(dr, dr.Table.Columns("depth_to_top_of_screen"), EddErrors.InvalidFieldValue)
         Else
-            RemoveError(dr, dr.Table.Columns("depth_to_top_of_screen"), FORMAT.InvalidFieldValue)
+            RemoveError(dr, dr.Table.Columns("depth_to_top_of_screen"), EddErrors.InvalidFieldValue)
         End If
     End Sub
 
@@ -332,9 +331,9 @@ Partial Public Class EPAR9Handler
             dr.Item("geometric_type_code") IsNot DBNull.Value OrElse _
             dr.Item("rank") IsNot DBNull.Value) AndAlso _
             dr.Item("coord_sys_desc") Is DBNull.Value Then
-            AddError(dr, dr.Table.Columns("coord_sys_desc"), FORMAT.InvalidFieldValue)
+            AddError(dr, dr.Table.Columns("coord_sys_desc"), EddErrors.InvalidFieldValue)
         Else
-            RemoveError(dr, dr.Table.Columns("coord_sys_desc"), FORMAT.InvalidFieldValue)
+            RemoveError(dr, dr.Table.Columns("coord_sys_desc"), EddErrors.InvalidFieldValue)
         End If
     End Sub
 
@@ -359,18 +358,18 @@ Partial Public Class EPAR9Handler
             ' The interpreted error is cleared so only one of the two columns is flagged at a
             ' time.
             If empty_valqual AndAlso Not empty_labqual AndAlso Not empty_intqual AndAlso validated_yn = "Y" Then
-                RemoveError(dr, dr.Table.Columns("interpreted_qualifiers"), FORMAT.InvalidFieldValue)
-                AddError(dr, dr.Table.Columns("validator_qualifiers"), FORMAT.InvalidFieldValue)
+                RemoveError(dr, dr.Table.Columns("interpreted_qualifiers"), EddErrors.InvalidFieldValue)
+                AddError(dr, dr.Table.Columns("validator_qualifiers"), EddErrors.InvalidFieldValue)
             ElseIf empty_intqual AndAlso (Not empty_valqual OrElse (Not empty_labqual AndAlso empty_valqual AndAlso validated_yn = "N")) Then
-                RemoveError(dr, dr.Table.Columns("validator_qualifiers"), FORMAT.InvalidFieldValue)
-                AddError(dr, dr.Table.Columns("interpreted_qualifiers"), FORMAT.InvalidFieldValue)
+                RemoveError(dr, dr.Table.Columns("validator_qualifiers"), EddErrors.InvalidFieldValue)
+                AddError(dr, dr.Table.Columns("interpreted_qualifiers"), EddErrors.InvalidFieldValue)
             Else
-                RemoveError(dr, dr.Table.Columns("interpreted_qualifiers"), FORMAT.InvalidFieldValue)
-                RemoveError(dr, dr.Table.Columns("validator_qualifiers"), FORMAT.InvalidFieldValue)
+                RemoveError(dr, dr.Table.Columns("interpreted_qualifiers"), EddErrors.InvalidFieldValue)
+                RemoveError(dr, dr.Table.Columns("validator_qualifiers"), EddErrors.InvalidFieldValue)
             End If
         Else
-            RemoveError(dr, dr.Table.Columns("interpreted_qualifiers"), FORMAT.InvalidFieldValue)
-            RemoveError(dr, dr.Table.Columns("validator_qualifiers"), FORMAT.InvalidFieldValue)
+            RemoveError(dr, dr.Table.Columns("interpreted_qualifiers"), EddErrors.InvalidFieldValue)
+            RemoveError(dr, dr.Table.Columns("validator_qualifiers"), EddErrors.InvalidFieldValue)
         End If
     End Sub
 
@@ -383,9 +382,9 @@ Partial Public Class EPAR9Handler
         Dim dr As DataRow = e.Row
         ' Either depth bound needs depth_unit.
         If (dr.Item("start_depth") IsNot DBNull.Value OrElse dr.Item("end_depth") IsNot DBNull.Value) AndAlso dr.Item("depth_unit") Is DBNull.Value Then
-            AddError(dr, dr.Table.Columns("depth_unit"), FORMAT.InvalidFieldValue)
+            AddError(dr, dr.Table.Columns("depth_unit"), EddErrors.InvalidFieldValue)
         Else
-            RemoveError(dr, dr.Table.Columns("depth_unit"), FORMAT.InvalidFieldValue)
+            RemoveError(dr, dr.Table.Columns("depth_unit"), EddErrors.InvalidFieldValue)
         End If
     End Sub
     ''' <summary>
@@ -397,9 +396,9 @@ Partial Public Class EPAR9Handler
         Dim dr As DataRow = e.Row
         ' ToString makes DBNull and an empty string both count as blank.
         If dr.Item("counting_error").ToString <> String.Empty AndAlso dr.Item("uncertainty").ToString = String.Empty Then
-            AddError(e.Row, e.Row.Table.Columns("uncertainty"), FORMAT.InvalidFieldValue)
+            AddError(e.Row, e.Row.Table.Columns("uncertainty"), EddErrors.InvalidFieldValue)
         Else
-            RemoveError(e.Row, e.Row.Table.Columns("uncertainty"), FORMAT.InvalidFieldValue)
+            RemoveError(e.Row, e.Row.Table.Columns("uncertainty"), EddErrors.InvalidFieldValue)
         End If
     End Sub
 #End Region
@@ -461,7 +460,7 @@ Partial Public Class EPAR9Handler
                             End If
                             CType(dt.Columns("data_provider"), EddColumn).Lookup = Nothing
                             For Each dr As DataRow In dt.Rows
-                                RemoveError(dr, dr.Table.Columns("data_provider"), FORMAT.DataProviderRequired)
+                                RemoveError(dr, dr.Table.Columns("data_provider"), EddErrors.DataProviderRequired)
                             Next
                         Else
                             ' A delete, or an empty DataProvider table, reverses the link. The
