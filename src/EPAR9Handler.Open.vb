@@ -268,17 +268,13 @@ Partial Class EPAR9Handler
     ''' cannot be found.
     ''' </summary>
     Private Sub PopulateSampleDate(ByVal ds As DataSet)
-        Dim ResultDate As String = String.Empty
-        Dim SampleDate As String = String.Empty
+        Dim SampleDateColumnName As String = String.Empty
+        Dim AnalysisDateColumnName As String = String.Empty
         Dim TypeColumnName As String = String.Empty
         Dim SampleCodeColumnName As String = String.Empty
-        Dim AnalysisDateColumnName As String = String.Empty
-        ' Note the pairing: ResultTable is the "sample" sheet and SampleTable the "results" sheet.
-        ' Likewise ResultDate names the sample sheet's sample_date column, SampleDate the results
-        ' sheet's analysis_date column, and AnalysisDateColumnName the results sheet's
-        ' sys_sample_code column.
-        Dim ResultTable As DataTable = ds.Tables("sample")
-        Dim SampleTable As DataTable = ds.Tables("results")
+        Dim ResultCodeColumnName As String = String.Empty
+        Dim SampleSheet As DataTable = ds.Tables("sample")
+        Dim ResultsSheet As DataTable = ds.Tables("results")
 
         ' Reads the Sample field, not the local of the same name in LoadSuperset. A column is
         ' matched by exact name (case-insensitive), else only against the sheet column at the same
@@ -294,13 +290,13 @@ Partial Class EPAR9Handler
             Dim sampleFileColName As String = String.Empty
             Dim matchedColumn As Boolean = False
 
-            If ResultTable.Columns.Contains(colNameOriginal) Then
+            If SampleSheet.Columns.Contains(colNameOriginal) Then
                 matchedColumn = True
                 sampleFileColName = colNameOriginal
             Else
-                If i < ResultTable.Columns.Count AndAlso IsSimilar(colNameOriginal, ResultTable.Columns(i).ColumnName) Then
+                If i < SampleSheet.Columns.Count AndAlso IsSimilar(colNameOriginal, SampleSheet.Columns(i).ColumnName) Then
                     matchedColumn = True
-                    sampleFileColName = ResultTable.Columns(i).ColumnName
+                    sampleFileColName = SampleSheet.Columns(i).ColumnName
                 End If
             End If
 
@@ -309,14 +305,14 @@ Partial Class EPAR9Handler
                     Case "sys_sample_code"
                         SampleCodeColumnName = sampleFileColName
                     Case "sample_date"
-                        ResultDate = sampleFileColName
+                        SampleDateColumnName = sampleFileColName
                     Case "sample_type_code"
                         TypeColumnName = sampleFileColName
                 End Select
             End If
         Next
 
-        If SampleCodeColumnName.Length = 0 OrElse ResultDate.Length = 0 OrElse TypeColumnName.Length = 0 Then
+        If SampleCodeColumnName.Length = 0 OrElse SampleDateColumnName.Length = 0 OrElse TypeColumnName.Length = 0 Then
             Return
         End If
 
@@ -331,38 +327,38 @@ Partial Class EPAR9Handler
             Dim testFileColName As String = String.Empty
             Dim matchedColumn As Boolean = False
 
-            If SampleTable.Columns.Contains(colNameOriginal) Then
+            If ResultsSheet.Columns.Contains(colNameOriginal) Then
                 matchedColumn = True
                 testFileColName = colNameOriginal
             Else
-                If i < SampleTable.Columns.Count AndAlso IsSimilar(colNameOriginal, SampleTable.Columns(i).ColumnName) Then
+                If i < ResultsSheet.Columns.Count AndAlso IsSimilar(colNameOriginal, ResultsSheet.Columns(i).ColumnName) Then
                     matchedColumn = True
-                    testFileColName = SampleTable.Columns(i).ColumnName
+                    testFileColName = ResultsSheet.Columns(i).ColumnName
                 End If
             End If
 
             If matchedColumn Then
                 Select Case colNameOriginal.ToLower
                     Case "sys_sample_code"
-                        AnalysisDateColumnName = testFileColName
+                        ResultCodeColumnName = testFileColName
                     Case "analysis_date"
-                        SampleDate = testFileColName
+                        AnalysisDateColumnName = testFileColName
                 End Select
             End If
         Next
 
-        If AnalysisDateColumnName.Length = 0 OrElse SampleDate.Length = 0 Then
+        If ResultCodeColumnName.Length = 0 OrElse AnalysisDateColumnName.Length = 0 Then
             Return
         End If
 
-        For Each row As DataRow In ResultTable.Rows
-            If Not row.IsNull(SampleCodeColumnName) AndAlso row.IsNull(ResultDate) AndAlso Not row.Item(TypeColumnName).ToString.ToUpper = "N" Then
-                Dim sampleRows As DataRow() =
-                SampleTable.Select(String.Format("{0}='{1}'", AnalysisDateColumnName, row.Item(SampleCodeColumnName).ToString.Replace("'", "''")))
-                If sampleRows.Length > 0 Then
-                    For Each sRow As DataRow In sampleRows
-                        If Not sRow.IsNull(SampleDate) Then
-                            row.Item(ResultDate) = sRow.Item(SampleDate)
+        For Each row As DataRow In SampleSheet.Rows
+            If Not row.IsNull(SampleCodeColumnName) AndAlso row.IsNull(SampleDateColumnName) AndAlso Not row.Item(TypeColumnName).ToString.ToUpper = "N" Then
+                Dim resultRows As DataRow() =
+                ResultsSheet.Select(String.Format("{0}='{1}'", ResultCodeColumnName, row.Item(SampleCodeColumnName).ToString.Replace("'", "''")))
+                If resultRows.Length > 0 Then
+                    For Each resultRow As DataRow In resultRows
+                        If Not resultRow.IsNull(AnalysisDateColumnName) Then
+                            row.Item(SampleDateColumnName) = resultRow.Item(AnalysisDateColumnName)
                             Exit For
                         End If
                     Next
@@ -440,8 +436,8 @@ Partial Class EPAR9Handler
         'create batch table
         Dim batchTable As New DataTable("batch")
 
-        Dim samplerowIndex As Integer = -1
-        Dim resultrowIndex As Integer = -1
+        Dim sampleBreakIndex As Integer = -1
+        Dim resultsBreakIndex As Integer = -1
 
         Try
             Dim newRow As DataRow
@@ -453,24 +449,24 @@ Partial Class EPAR9Handler
                 ' before "break_1" form the sample table, those between "break_1" and "break_2"
                 ' the results table, and the rest the batch table. The marker columns themselves
                 ' are dropped. Example: a, b, break_1, c, break_2, d gives sample {a, b}, results
-                ' {c} and batch {d}, with samplerowIndex 2 and resultrowIndex 4.
-                Dim TableName As String = superSet.Rows.Item(0).Item(c).ToString.Replace("#", "").ToLower
+                ' {c} and batch {d}, with sampleBreakIndex 2 and resultsBreakIndex 4.
+                Dim columnName As String = superSet.Rows.Item(0).Item(c).ToString.Replace("#", "").ToLower
                 'check break position and remember the index
-                If TableName = "break_1" Then
-                    samplerowIndex = c
-                ElseIf TableName = "break_2" Then
-                    resultrowIndex = c
+                If columnName = "break_1" Then
+                    sampleBreakIndex = c
+                ElseIf columnName = "break_2" Then
+                    resultsBreakIndex = c
                 End If
-                If samplerowIndex <> -1 And resultrowIndex = -1 Then
-                    If TableName <> "break_1" Then
-                        resultsTable.Columns.Add(TableName)
+                If sampleBreakIndex <> -1 And resultsBreakIndex = -1 Then
+                    If columnName <> "break_1" Then
+                        resultsTable.Columns.Add(columnName)
                     End If
-                ElseIf resultrowIndex <> -1 Then
-                    If TableName <> "break_2" Then
-                        batchTable.Columns.Add(TableName)
+                ElseIf resultsBreakIndex <> -1 Then
+                    If columnName <> "break_2" Then
+                        batchTable.Columns.Add(columnName)
                     End If
                 Else
-                    sampleTable.Columns.Add(TableName)
+                    sampleTable.Columns.Add(columnName)
                 End If
             Next
 
@@ -484,11 +480,11 @@ Partial Class EPAR9Handler
                     Continue For
                 End If
                 Dim sampleRow As DataRow = superSet.Rows(r)
-                If samplerowIndex = -1 Then
+                If sampleBreakIndex = -1 Then
                     Exit For
                 End If
                 newRow = sampleTable.NewRow
-                For pos As Integer = 0 To samplerowIndex - 1
+                For pos As Integer = 0 To sampleBreakIndex - 1
                     ' "date" is tested before "time", so a name such as "analysis_datetime" is
                     ' converted as a date. A numeric cell is read as an OLE Automation serial: the
                     ' whole part counts days and the fraction is the time of day. FromOADate
@@ -522,35 +518,35 @@ Partial Class EPAR9Handler
                     End If
                 Next
                 sampleTable.Rows.Add(newRow)
-                If resultrowIndex <> -1 Then
+                If resultsBreakIndex <> -1 Then
                     Dim resultsRow As DataRow = resultsTable.NewRow
-                    For pos As Integer = samplerowIndex + 1 To resultrowIndex - 1
+                    For pos As Integer = sampleBreakIndex + 1 To resultsBreakIndex - 1
                         ' With break_1 at 2, superset column 3 lands in results column 0.
-                        Dim positoint As Integer = pos - (samplerowIndex + 1)
-                        If resultsTable.Columns(positoint).ColumnName.Contains("date") Then
+                        Dim targetPos As Integer = pos - (sampleBreakIndex + 1)
+                        If resultsTable.Columns(targetPos).ColumnName.Contains("date") Then
                             Dim datenumber As Double
                             If Double.TryParse(sampleRow.Item(pos).ToString, datenumber) Then
                                 Try
-                                    resultsRow.Item(positoint) = Date.FromOADate(datenumber)
+                                    resultsRow.Item(targetPos) = Date.FromOADate(datenumber)
                                 Catch ex As Exception
-                                    resultsRow.Item(positoint) = sampleRow.Item(pos)
+                                    resultsRow.Item(targetPos) = sampleRow.Item(pos)
                                 End Try
                             Else
-                                resultsRow.Item(positoint) = sampleRow.Item(pos)
+                                resultsRow.Item(targetPos) = sampleRow.Item(pos)
                             End If
-                        ElseIf resultsTable.Columns(positoint).ColumnName.Contains("time") Then
+                        ElseIf resultsTable.Columns(targetPos).ColumnName.Contains("time") Then
                             Dim timenumber As Double
                             If Double.TryParse(sampleRow.Item(pos).ToString, timenumber) Then
                                 Try
-                                    resultsRow.Item(positoint) = Date.FromOADate(timenumber).TimeOfDay.ToString
+                                    resultsRow.Item(targetPos) = Date.FromOADate(timenumber).TimeOfDay.ToString
                                 Catch ex As Exception
-                                    resultsRow.Item(positoint) = sampleRow.Item(pos)
+                                    resultsRow.Item(targetPos) = sampleRow.Item(pos)
                                 End Try
                             Else
-                                resultsRow.Item(positoint) = sampleRow.Item(pos)
+                                resultsRow.Item(targetPos) = sampleRow.Item(pos)
                             End If
                         Else
-                            resultsRow.Item(positoint) = sampleRow.Item(pos)
+                            resultsRow.Item(targetPos) = sampleRow.Item(pos)
                         End If
                     Next
                     resultsTable.Rows.Add(resultsRow)
@@ -559,32 +555,32 @@ Partial Class EPAR9Handler
                     Dim batchRow As DataRow = batchTable.NewRow
                     ' Same shift past break_2: with break_2 at 4, superset column 5 lands in batch
                     ' column 0.
-                    For pos As Integer = resultrowIndex + 1 To superSet.Columns.Count - 1
-                        Dim positoint As Integer = pos - (resultrowIndex + 1)
-                        If batchTable.Columns(positoint).ColumnName.Contains("date") Then
+                    For pos As Integer = resultsBreakIndex + 1 To superSet.Columns.Count - 1
+                        Dim targetPos As Integer = pos - (resultsBreakIndex + 1)
+                        If batchTable.Columns(targetPos).ColumnName.Contains("date") Then
                             Dim datenumber As Double
                             If Double.TryParse(sampleRow.Item(pos).ToString, datenumber) Then
                                 Try
-                                    batchRow.Item(positoint) = Date.FromOADate(datenumber)
+                                    batchRow.Item(targetPos) = Date.FromOADate(datenumber)
                                 Catch ex As Exception
-                                    batchRow.Item(positoint) = sampleRow.Item(pos)
+                                    batchRow.Item(targetPos) = sampleRow.Item(pos)
                                 End Try
                             Else
-                                batchRow.Item(positoint) = sampleRow.Item(pos)
+                                batchRow.Item(targetPos) = sampleRow.Item(pos)
                             End If
-                        ElseIf batchTable.Columns(positoint).ColumnName.Contains("time") Then
+                        ElseIf batchTable.Columns(targetPos).ColumnName.Contains("time") Then
                             Dim timenumber As Double
                             If Double.TryParse(sampleRow.Item(pos).ToString, timenumber) Then
                                 Try
-                                    batchRow.Item(positoint) = Date.FromOADate(timenumber).TimeOfDay.ToString
+                                    batchRow.Item(targetPos) = Date.FromOADate(timenumber).TimeOfDay.ToString
                                 Catch ex As Exception
-                                    batchRow.Item(positoint) = sampleRow.Item(pos)
+                                    batchRow.Item(targetPos) = sampleRow.Item(pos)
                                 End Try
                             Else
-                                batchRow.Item(positoint) = sampleRow.Item(pos)
+                                batchRow.Item(targetPos) = sampleRow.Item(pos)
                             End If
                         Else
-                            batchRow.Item(positoint) = sampleRow.Item(pos)
+                            batchRow.Item(targetPos) = sampleRow.Item(pos)
                         End If
                     Next
                     batchTable.Rows.Add(batchRow)
