@@ -8,16 +8,6 @@ Partial Public Class EPAR9Handler
     Inherits EarthSoft.EDP.EddCustomHandler
 
 
-#Region "dtTableds"
-#End Region
-
-#Region "Field Definitions"
-
-
-
-
-#End Region
-
 #Region "Class Level events"
 
     ''' <summary>
@@ -69,20 +59,20 @@ Partial Public Class EPAR9Handler
             End If
         End With
 
-        ' PopulatedFileFields does nothing unless this flag is set. It is cleared again once the
+        ' PopulateFileFields does nothing unless this flag is set. It is cleared again once the
         ' fields are filled.
         _ButtonClicked = True
         e.Cell.Value = Path.GetFileName(fd.FileName)
-        PopulatedFileFields(e, fd.FileName)
+        PopulateFileFields(e, fd.FileName)
     End Sub
 
-    Private Sub PopulatedFileFields(ByVal e As Object, ByVal filename As String)
+    Private Sub PopulateFileFields(ByVal e As Object, ByVal filename As String)
         If _ButtonClicked = True Then
 
             Dim cells As Object = e.cell.row.cells
 
             If (File.Exists(filename)) Then
-                Dim col As EddColumn = (CType(Files.Columns("file_type"), EddColumn))
+                Dim col As EddColumn = CType(Files.Columns("file_type"), EddColumn)
                 If col.Lookup Is Nothing Then
                     cells.Item("file_type").value = Path.GetExtension(filename)
                 Else
@@ -134,7 +124,7 @@ Partial Public Class EPAR9Handler
         ' Static locals keep their values between calls. A run of rows with the same
         ' sys_sample_code therefore returns the cached id without filtering again.
         Static _cachedSampleCode As String = String.Empty
-        Static _changeCount As Integer
+        Static _sampleId As Integer
         Dim strSysSampleCode As String = eddRow("sys_sample_code").ToString()
 
         If _cachedSampleCode.Equals(strSysSampleCode) = False Then
@@ -144,19 +134,19 @@ Partial Public Class EPAR9Handler
             ' dt_sample's DefaultView after this returns.
             dvDtsample.RowFilter = "sys_sample_code = '" & _cachedSampleCode.Replace("'", "''") & "'"
             If dvDtsample.Count > 0 Then
-                _changeCount = dvDtsample(0).Item("sample_id")
+                _sampleId = dvDtsample(0).Item("sample_id")
             Else
                 If (targetRow.Table.TableName.ToLower() = "dt_sample") Then
                     ' A new id is allocated only when the target is dt_sample itself. Other
                     ' targets get -1 for a sample not yet present.
-                    _changeCount = _eddFormatDefinition.package.Connection.NewId(EarthSoft.Common.Data.Connection.Ids.SampleId)
+                    _sampleId = _eddFormatDefinition.package.Connection.NewId(EarthSoft.Common.Data.Connection.Ids.SampleId)
                 Else
-                    _changeCount = -1
+                    _sampleId = -1
                 End If
             End If
         End If
 
-        Return _changeCount
+        Return _sampleId
 
     End Function
 
@@ -174,7 +164,7 @@ Partial Public Class EPAR9Handler
 
     ' function to get the test id
     Public Function GetTestID(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Integer
-        Static _rowCounter As Integer
+        Static _testId As Integer
         ' The lookup below runs only when the key differs from the previous call's key. Otherwise
         ' the cached test_id is returned.
         Static _alternateKey As TestAlternateKey
@@ -238,18 +228,18 @@ Partial Public Class EPAR9Handler
                 Dim dv As DataView = targetRow.Table.DataSet.Tables("dt_test").DefaultView
                 dv.RowFilter = Filter.ToString()
                 If (dv.Count > 0) Then
-                    _rowCounter = dv(0).Item("test_id")
+                    _testId = dv(0).Item("test_id")
                 Else
-                    _rowCounter = -1
+                    _testId = -1
                 End If
 
             End If
         Catch ex As Exception
             ' Any failure while building the key or filtering yields -1, the same result as a test
             ' that is not found.
-            _rowCounter = -1
+            _testId = -1
         End Try
-        Return _rowCounter
+        Return _testId
     End Function
 
 
@@ -509,7 +499,7 @@ Partial Public Class EPAR9Handler
     ''' </summary>
     Public Function Populate_st_group_type(ByVal eddRow As DataRow, ByVal targetRow As DataRow) As Boolean
 
-        Dim IsNewEddFormat As Boolean = False
+        Dim IsNewGroupType As Boolean = False
 
         If _eddFormatDefinition.package.Connection IsNot Nothing Then
             Try
@@ -520,17 +510,17 @@ Partial Public Class EPAR9Handler
                     Dim ds As New DataSet
                     _eddFormatDefinition.package.connection.Fill(ds, "group_type", New EarthSoft.Common.Data.SafeSqlString(selectOtherStGroup))
                     If ds.Tables("group_type").Rows.Count = 0 Then
-                        IsNewEddFormat = True
+                        IsNewGroupType = True
                     End If
                 Else
-                    IsNewEddFormat = False
+                    IsNewGroupType = False
                 End If
             Catch ex As Exception
 
             End Try
         End If
 
-        Return IsNewEddFormat
+        Return IsNewGroupType
     End Function
 
     Public Function GetColumnNumber(ByVal eddRow As DataRow) As String
@@ -586,7 +576,7 @@ Partial Public Class EPAR9Handler
     ''' </summary>
     Public Function AddFileType(ByVal eddRow As DataRow) As Boolean
         With eddRow
-            Dim rt_file_type As DataTable = CType(_eddFormatDefinition.package, System.Data.DataSet).Tables("rt_file_type")
+            Dim rt_file_type As DataTable = _eddFormatDefinition.package.Tables("rt_file_type")
             Dim rows() As DataRow = rt_file_type.Select(String.Format("file_type='{0}'", .Item("file_type").ToString.Replace("'", "''")))
             If rows.Length = 0 Then
                 Return True

@@ -11,8 +11,6 @@ Partial Public Class EPAR9Handler
 
     'These entries also need to be maintained in the version of the file within the oEdp installation in setupTool/assets/source/formats
 
-    Dim _changeCount As Integer
-
 
     Private Sub CheckLocation(ByVal sender As System.Object, ByVal e As DataColumnChangeEventArgs)
         ' Column names are lower-cased before matching, so the Case labels must be lower case. A
