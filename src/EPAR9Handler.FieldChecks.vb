@@ -5,18 +5,6 @@ Imports System.Xml.Serialization
 Partial Public Class EPAR9Handler
     Inherits EddCustomHandler
 
-#Region "Tables"
-#End Region
-
-#Region "Relations"
-#End Region
-
-#Region "Variables"
-#End Region
-
-#Region "Subfacility Lookups"
-#End Region
-
 #Region "Field Checks"
 
 #Region "Cross Row Table Checks"
@@ -52,7 +40,6 @@ Partial Public Class EPAR9Handler
         ' database connection, so the database check only ever runs when a connection exists.
         If Not dr.IsNull("site_code") AndAlso dr.Item("site_code").ToString.Length > 0 AndAlso Not IsCommentRow(e.Row) AndAlso Not _eddFormatDefinition.package.Connection Is Nothing Then
             key = dr.Item("site_code").ToString.ToUpperInvariant
-            Dim cDbSub As Boolean = False
 
             ' Only a cached True short-circuits. A cached False falls through, so the Site table
             ' is checked again and the database is queried again on every edit, and a code added
@@ -155,7 +142,7 @@ Partial Public Class EPAR9Handler
         If dr.IsNull("parent_sample_code") AndAlso Not dr.IsNull("sample_type_code") Then
             ' Rows.Find needs a primary key on rt_sample_type. A sample type not found there is
             ' never flagged.
-            Dim stdr As DataRow = CType(_eddFormatDefinition.package, DataSet).Tables("rt_sample_type").Rows.Find(dr.Item("sample_type_code"))
+            Dim stdr As DataRow = _eddFormatDefinition.package.Tables("rt_sample_type").Rows.Find(dr.Item("sample_type_code"))
             If Not stdr Is Nothing AndAlso stdr.Item("needs_parent_sample").ToString.ToUpper = "Y" Then
                 AddError(e.Row, e.Row.Table.Columns("parent_sample_code"), EddErrors.SampleParentRelation)
             Else
@@ -414,11 +401,11 @@ Partial Public Class EPAR9Handler
                 hasData = True
                 ' The flag is recomputed from the rows still in the table; deleted rows that stay in
                 ' it are skipped. Relations are torn down only when no non-empty, non-comment row is left.
-                DRP_HasDataRow = False
+                DPR_HasDataRow = False
                 For Each dr As DataRow In e.Row.Table.Rows
                     If dr.RowState <> DataRowState.Deleted AndAlso Not IsEmptyRow(dr) AndAlso Not IsCommentRow(dr) Then
                         hasData = False
-                        DRP_HasDataRow = True
+                        DPR_HasDataRow = True
                         Exit For
                     End If
                 Next
@@ -427,8 +414,8 @@ Partial Public Class EPAR9Handler
                 ' Only the first non-empty, non-comment row switches the relations on. Every later
                 ' edit exits here, so the relations and lookups are built once per change from no
                 ' data to data.
-                If DRP_HasDataRow = False AndAlso Not IsEmptyRow(e.Row) AndAlso Not IsCommentRow(e.Row) Then
-                    DRP_HasDataRow = True
+                If DPR_HasDataRow = False AndAlso Not IsEmptyRow(e.Row) AndAlso Not IsCommentRow(e.Row) Then
+                    DPR_HasDataRow = True
                     hasData = True
                 Else
                     Exit Sub
@@ -455,8 +442,8 @@ Partial Public Class EPAR9Handler
                             ' The original lookup is stored only the first time. A second pass
                             ' would otherwise save the Nothing set just below, and the restore
                             ' would then lose the original lookup.
-                            If Not DRP_Lookup.ContainsKey(dt.TableName) Then
-                                DRP_Lookup.Add(dt.TableName, CType(dt.Columns("data_provider"), EddColumn).Lookup)
+                            If Not DPR_Lookup.ContainsKey(dt.TableName) Then
+                                DPR_Lookup.Add(dt.TableName, CType(dt.Columns("data_provider"), EddColumn).Lookup)
                             End If
                             CType(dt.Columns("data_provider"), EddColumn).Lookup = Nothing
                             For Each dr As DataRow In dt.Rows
@@ -470,8 +457,8 @@ Partial Public Class EPAR9Handler
                             If CType(dt.Columns("data_provider"), EddColumn).ParentRelations IsNot Nothing Then
                                 CType(dt.Columns("data_provider"), EddColumn).ParentRelations = Nothing
                             End If
-                            If DRP_Lookup.ContainsKey(dt.TableName) Then
-                                CType(dt.Columns("data_provider"), EddColumn).Lookup = DRP_Lookup(dt.TableName)
+                            If DPR_Lookup.ContainsKey(dt.TableName) Then
+                                CType(dt.Columns("data_provider"), EddColumn).Lookup = DPR_Lookup(dt.TableName)
                             End If
                         End If
                     End If
@@ -506,8 +493,8 @@ Partial Public Class EPAR9Handler
         Dim dr As DataRow = e.Row
         ' Nothing changes when rt_analyte is absent or no row has this cas_rn. With several
         ' matches, the first row's chemical_name is used.
-        If Not dr.IsNull("cas_rn") AndAlso dr.Item("cas_rn").ToString.Length > 0 AndAlso CType(_eddFormatDefinition.package, DataSet).Tables.Contains("rt_analyte") Then
-            Dim rt As DataTable = CType(_eddFormatDefinition.package, DataSet).Tables("rt_analyte")
+        If Not dr.IsNull("cas_rn") AndAlso dr.Item("cas_rn").ToString.Length > 0 AndAlso _eddFormatDefinition.package.Tables.Contains("rt_analyte") Then
+            Dim rt As DataTable = _eddFormatDefinition.package.Tables("rt_analyte")
             Dim rows() As DataRow = rt.Select(String.Format("cas_rn='{0}'", dr.Item("cas_rn").ToString.Replace("'", "''")))
             If rows.Length > 0 Then
                 dr.Item("chemical_name") = rows(0).Item("chemical_name")

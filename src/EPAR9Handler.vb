@@ -28,7 +28,6 @@ Partial Public Class EPAR9Handler
     Dim Site As DataTable
 
     ' Frequently used Relations
-    Dim Smp_Trs As EddRelation
     Dim Smp_TrsQc As EddRelation
     Dim VISmp_TrsQc As EddRelation
 
@@ -52,8 +51,8 @@ Partial Public Class EPAR9Handler
     Private Const TEST_CRITERIA As String = "sys_sample_code = '{0}' AND lab_anl_method_name = '{1}' AND analysis_date = '{2}' AND total_or_dissolved = '{3}' AND test_type = '{4}'"
     Dim DbLocations As New List(Of String)
     Dim DbSubfacilities As New Dictionary(Of String, Boolean)
-    Dim DRP_Lookup As New Dictionary(Of String, EddLookup)
-    Dim DRP_HasDataRow As Boolean = False
+    Dim DPR_Lookup As New Dictionary(Of String, EddLookup)
+    Dim DPR_HasDataRow As Boolean = False
     Dim _ButtonClicked As Boolean = False
     Dim OpenDialog As Object
     '========================================================================
