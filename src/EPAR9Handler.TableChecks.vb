@@ -39,9 +39,9 @@ Partial Public Class EPAR9Handler
 
     Private Sub CheckBatch(ByVal sender As System.Object, ByVal e As DataRowChangeEventArgs)
         Dim sampleCode As String
-        Dim lamMethodName As String
+        Dim labMethodName As String
         Dim analysisDate As String
-        Dim qaType As String
+        Dim testType As String
         Dim totalOrDissolved As String
 
         Dim datarow As DataRow = e.Row
@@ -52,12 +52,12 @@ Partial Public Class EPAR9Handler
         ' Single quotes are doubled for the Select expression syntax, so MW-1'A becomes MW-1''A
         ' inside the quoted literal.
         sampleCode = datarow("sys_sample_code").ToString.Replace("'", "''")
-        lamMethodName = datarow("lab_anl_method_name").ToString.Replace("'", "''")
+        labMethodName = datarow("lab_anl_method_name").ToString.Replace("'", "''")
         analysisDate = datarow("analysis_date").ToString.Replace("'", "''")
         totalOrDissolved = datarow("total_or_dissolved").ToString.Replace("'", "''")
-        qaType = datarow("test_type").ToString.Replace("'", "''")
+        testType = datarow("test_type").ToString.Replace("'", "''")
 
-        Dim criteria As String = String.Format(TEST_CRITERIA, sampleCode, lamMethodName, analysisDate, totalOrDissolved, qaType)
+        Dim criteria As String = String.Format(TEST_CRITERIA, sampleCode, labMethodName, analysisDate, totalOrDissolved, testType)
         ' A row with '#' in any of its five values is skipped, so its UniqueSample state stays as
         ' it was.
         If criteria.IndexOf("#") >= 0 Then
@@ -76,21 +76,21 @@ Partial Public Class EPAR9Handler
 
     Private Sub CheckVIBatch(ByVal sender As System.Object, ByVal e As DataRowChangeEventArgs)
         Dim sampleCode As String
-        Dim lamMethodName As String
+        Dim labMethodName As String
         Dim analysisDate As String
-        Dim qaType As String
+        Dim testType As String
         Dim totalOrDissolved As String
 
         Dim datarow As DataRow = e.Row
         If e.Row.RowState = DataRowState.Detached Then Exit Sub
 
         sampleCode = datarow("sys_sample_code").ToString.Replace("'", "''")
-        lamMethodName = datarow("lab_anl_method_name").ToString.Replace("'", "''")
+        labMethodName = datarow("lab_anl_method_name").ToString.Replace("'", "''")
         analysisDate = datarow("analysis_date").ToString.Replace("'", "''")
         totalOrDissolved = datarow("total_or_dissolved").ToString.Replace("'", "''")
-        qaType = datarow("test_type").ToString.Replace("'", "''")
+        testType = datarow("test_type").ToString.Replace("'", "''")
 
-        Dim criteria As String = String.Format(TEST_CRITERIA, sampleCode, lamMethodName, analysisDate, totalOrDissolved, qaType)
+        Dim criteria As String = String.Format(TEST_CRITERIA, sampleCode, labMethodName, analysisDate, totalOrDissolved, testType)
         If criteria.IndexOf("#") >= 0 Then
             'If criteria has a >= and <= with same parameters above will produce an error
             Exit Sub
