@@ -479,7 +479,7 @@ Partial Class EPAR9Handler
                 If superSet.Rows(r).Item(0).ToString.Length > 0 AndAlso Char.IsControl(CChar(superSet.Rows(r).Item(0).ToString)) Then
                     Continue For
                 End If
-                Dim sampleRow As DataRow = superSet.Rows(r)
+                Dim supersetRow As DataRow = superSet.Rows(r)
                 If sampleBreakIndex = -1 Then
                     Exit For
                 End If
@@ -491,30 +491,30 @@ Partial Class EPAR9Handler
                     ' throws outside its range, and the raw cell is then kept.
                     If sampleTable.Columns(pos).ColumnName.Contains("date") Then
                         Dim datenumber As Double
-                        If Double.TryParse(sampleRow.Item(pos).ToString, datenumber) Then
+                        If Double.TryParse(supersetRow.Item(pos).ToString, datenumber) Then
                             Try
                                 newRow.Item(pos) = Date.FromOADate(datenumber)
                             Catch ex As Exception
-                                newRow.Item(pos) = sampleRow.Item(pos)
+                                newRow.Item(pos) = supersetRow.Item(pos)
                             End Try
 
                         Else
-                            newRow.Item(pos) = sampleRow.Item(pos)
+                            newRow.Item(pos) = supersetRow.Item(pos)
                         End If
                     ElseIf sampleTable.Columns(pos).ColumnName.Contains("time") Then
                         Dim timenumber As Double
-                        If Double.TryParse(sampleRow.Item(pos).ToString, timenumber) Then
+                        If Double.TryParse(supersetRow.Item(pos).ToString, timenumber) Then
                             Try
                                 ' Only the time of day is kept, e.g. 0.75 becomes "18:00:00".
                                 newRow.Item(pos) = Date.FromOADate(timenumber).TimeOfDay.ToString
                             Catch ex As Exception
-                                newRow.Item(pos) = sampleRow.Item(pos)
+                                newRow.Item(pos) = supersetRow.Item(pos)
                             End Try
                         Else
-                            newRow.Item(pos) = sampleRow.Item(pos)
+                            newRow.Item(pos) = supersetRow.Item(pos)
                         End If
                     Else
-                        newRow.Item(pos) = sampleRow.Item(pos)
+                        newRow.Item(pos) = supersetRow.Item(pos)
                     End If
                 Next
                 sampleTable.Rows.Add(newRow)
@@ -525,28 +525,28 @@ Partial Class EPAR9Handler
                         Dim targetPos As Integer = pos - (sampleBreakIndex + 1)
                         If resultsTable.Columns(targetPos).ColumnName.Contains("date") Then
                             Dim datenumber As Double
-                            If Double.TryParse(sampleRow.Item(pos).ToString, datenumber) Then
+                            If Double.TryParse(supersetRow.Item(pos).ToString, datenumber) Then
                                 Try
                                     resultsRow.Item(targetPos) = Date.FromOADate(datenumber)
                                 Catch ex As Exception
-                                    resultsRow.Item(targetPos) = sampleRow.Item(pos)
+                                    resultsRow.Item(targetPos) = supersetRow.Item(pos)
                                 End Try
                             Else
-                                resultsRow.Item(targetPos) = sampleRow.Item(pos)
+                                resultsRow.Item(targetPos) = supersetRow.Item(pos)
                             End If
                         ElseIf resultsTable.Columns(targetPos).ColumnName.Contains("time") Then
                             Dim timenumber As Double
-                            If Double.TryParse(sampleRow.Item(pos).ToString, timenumber) Then
+                            If Double.TryParse(supersetRow.Item(pos).ToString, timenumber) Then
                                 Try
                                     resultsRow.Item(targetPos) = Date.FromOADate(timenumber).TimeOfDay.ToString
                                 Catch ex As Exception
-                                    resultsRow.Item(targetPos) = sampleRow.Item(pos)
+                                    resultsRow.Item(targetPos) = supersetRow.Item(pos)
                                 End Try
                             Else
-                                resultsRow.Item(targetPos) = sampleRow.Item(pos)
+                                resultsRow.Item(targetPos) = supersetRow.Item(pos)
                             End If
                         Else
-                            resultsRow.Item(targetPos) = sampleRow.Item(pos)
+                            resultsRow.Item(targetPos) = supersetRow.Item(pos)
                         End If
                     Next
                     resultsTable.Rows.Add(resultsRow)
@@ -559,28 +559,28 @@ Partial Class EPAR9Handler
                         Dim targetPos As Integer = pos - (resultsBreakIndex + 1)
                         If batchTable.Columns(targetPos).ColumnName.Contains("date") Then
                             Dim datenumber As Double
-                            If Double.TryParse(sampleRow.Item(pos).ToString, datenumber) Then
+                            If Double.TryParse(supersetRow.Item(pos).ToString, datenumber) Then
                                 Try
                                     batchRow.Item(targetPos) = Date.FromOADate(datenumber)
                                 Catch ex As Exception
-                                    batchRow.Item(targetPos) = sampleRow.Item(pos)
+                                    batchRow.Item(targetPos) = supersetRow.Item(pos)
                                 End Try
                             Else
-                                batchRow.Item(targetPos) = sampleRow.Item(pos)
+                                batchRow.Item(targetPos) = supersetRow.Item(pos)
                             End If
                         ElseIf batchTable.Columns(targetPos).ColumnName.Contains("time") Then
                             Dim timenumber As Double
-                            If Double.TryParse(sampleRow.Item(pos).ToString, timenumber) Then
+                            If Double.TryParse(supersetRow.Item(pos).ToString, timenumber) Then
                                 Try
                                     batchRow.Item(targetPos) = Date.FromOADate(timenumber).TimeOfDay.ToString
                                 Catch ex As Exception
-                                    batchRow.Item(targetPos) = sampleRow.Item(pos)
+                                    batchRow.Item(targetPos) = supersetRow.Item(pos)
                                 End Try
                             Else
-                                batchRow.Item(targetPos) = sampleRow.Item(pos)
+                                batchRow.Item(targetPos) = supersetRow.Item(pos)
                             End If
                         Else
-                            batchRow.Item(targetPos) = sampleRow.Item(pos)
+                            batchRow.Item(targetPos) = supersetRow.Item(pos)
                         End If
                     Next
                     batchTable.Rows.Add(batchRow)

@@ -59,11 +59,11 @@ Partial Public Class EPAR9Handler
                     'for each val in sys sample codes
                     For Each idx As Integer In sys_sample_code_idx
 
-                        Dim tgt_val As Date
-                        If Date.TryParse(collection_date, tgt_val) Then
+                        Dim parsed_date As Date
+                        If Date.TryParse(collection_date, parsed_date) Then
                             ' The date is rewritten in the current culture's short date form
                             ' before joining.
-                            row(idx) = String.Format("{0}_{1}_{2}", sample_name, tgt_val.ToString("d"), matrix_code)
+                            row(idx) = String.Format("{0}_{1}_{2}", sample_name, parsed_date.ToString("d"), matrix_code)
                         Else
                             ' Unparsed date text is used as is, so name "MW1", date "unknown" and
                             ' matrix "WG" give "MW1_unknown_WG".
